@@ -28,7 +28,7 @@ Public Class SingleClickTests
     End Sub
 
     Private Function Run(ParamArray args() As String) As String
-        Dim psi As New ProcessStartInfo("xvfb-run") With {.RedirectStandardOutput = True, .RedirectStandardError = True}
+        Dim psi As New ProcessStartInfo("xvfb-run")
         For Each a As String In {"-a", "mono", Path.Combine(Root, "src", "bin", "Debug", "net48", "SingleClick.exe")}.Concat(args)
             psi.ArgumentList.Add(a)
         Next
