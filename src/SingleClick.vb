@@ -180,7 +180,9 @@ Public Class SingleClick
                 ' key is absent.
                 CurInstDir = CStr(My.Computer.Registry.GetValue(max32, "InstallDir", ""))
             Else
-                CurInstDir = CStr(My.Computer.Registry.GetValue(max64, "InstallDir", ""))
+                ' The 64-bit view, so a 32-bit process is not redirected to Wow6432Node; a missing
+                ' key gives Nothing here too.
+                CurInstDir = CStr(RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry64).OpenSubKey(Replace(max64, "HKEY_LOCAL_MACHINE\", ""))?.GetValue("InstallDir", ""))
             End If
         Else
             ' os is 32t so only read 32t version
@@ -194,8 +196,8 @@ Public Class SingleClick
     ' Get system os bit version
     '------------------------------------------------------------------------------
     Public Sub GetSystemOS()
-        ' IntPtr.Size is this process's pointer size: 4 in a 32-bit process and 8 in a 64-bit one.
-        Dim chk32Os As Integer = IntPtr.Size
+        ' The operating system's pointer size, 4 or 8, also when this process runs as 32-bit.
+        Dim chk32Os As Integer = If(Environment.Is64BitOperatingSystem, 8, 4)
         OS64 = False
         Select Case chk32Os
             Case 4
