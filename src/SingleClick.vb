@@ -168,8 +168,8 @@ Public Class SingleClick
         End If
         ' Fills the placeholder with the product key. For example, MAXDES gives
         ' HKEY_LOCAL_MACHINE\Software\Autodesk\3dsMaxDesign\15.0; any other id gives 3dsMax.
-        max32 = Replace(max32, "MaxType", mxType, 1, -1, CompareMethod.Binary)
-        max64 = Replace(max64, "MaxType", mxType, 1, -1, CompareMethod.Binary)
+        max32 = Replace(max32, "MaxType", mxType)
+        max64 = Replace(max64, "MaxType", mxType)
 
         ' check if os is x64
         If OS64 = True Then
