@@ -259,8 +259,7 @@ Public Class SingleClick
     '------------------------------------------------------------------------------
     Private Function GetCurTime() As String
         ' Minutes are not zero-padded, so 9:05 is logged as "9:5".
-        Dim curTime As String = CStr(System.DateTime.Now.Hour) + ":" + CStr(System.DateTime.Now.Minute)
-        Return curTime
+        Return CStr(System.DateTime.Now.Hour) + ":" + CStr(System.DateTime.Now.Minute)
     End Function
     '------------------------------------------------------------------------------
 End Class
